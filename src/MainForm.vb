@@ -240,9 +240,7 @@ Public Class MainForm
     Private Sub AppendLog(message As String)
         If message Is Nothing Then Return
         SyncLock syncRoot
-            ' "u" formats as yyyy-MM-dd HH:mm:ssZ but does not convert, so the time is local
-            ' despite the Z.
-            Dim entry = $"[{DateTime.Now.ToString("u")}] {message}"
+            Dim entry = $"[{DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss")}] {message}"
             ' The separator goes before each entry so the log never starts with a blank line.
             If txtLog.TextLength > 0 Then txtLog.AppendText(Environment.NewLine)
             txtLog.AppendText(entry)

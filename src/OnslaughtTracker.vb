@@ -131,6 +131,7 @@ Public Class OnslaughtTracker
 
         Try
             Dim replayReader As New OnslaughtReplayReader(replayPath, _state.Comp7Config)
+            AddHandler replayReader.LogMessage, AddressOf RaiseLog
 
             ' Check if this is an Onslaught game
             If Not replayReader.IsOnslaughtGame() Then
@@ -189,7 +190,7 @@ Public Class OnslaughtTracker
             Dim csats As OnslaughtRating = Nothing
             If _state.Comp7Config IsNot Nothing Then
                 csats = _state.Comp7Config.GetCurrentRating(newRecord)
-                RaiseLog("Setting new rating: " & csats.ToString())
+                RaiseLog("Setting new rating: " & csats?.ToString())
             End If
             ' Update last rating
             If csats Is Nothing Then
