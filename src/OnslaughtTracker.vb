@@ -301,7 +301,7 @@ Public Class OnslaughtTracker
         ' Ranks in this set get their division name, and all other ranks lose the whole
         ' "-:division:" token, hyphen included.
         If noDivisions.Contains(rating.RankName) Then
-            templateText = templateText.Replace(":division:", rating.DivisionName.ToLower())
+            templateText = templateText.Replace(":division:", rating.DivisionName.ToLowerInvariant())
         Else
             templateText = templateText.Replace("-:division:", String.Empty)
         End If
