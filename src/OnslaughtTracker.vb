@@ -187,15 +187,15 @@ Public Class OnslaughtTracker
                     newRecord.Tank, newRecord.Map, If(newRecord.Delta >= 0, "+", String.Empty), newRecord.Delta))
 
             ' Compute current rating
-            Dim csats As OnslaughtRating = Nothing
+            Dim currentRating As OnslaughtRating = Nothing
             If _state.Comp7Config IsNot Nothing Then
-                csats = _state.Comp7Config.GetCurrentRating(newRecord)
-                RaiseLog("Setting new rating: " & csats?.ToString())
+                currentRating = _state.Comp7Config.GetCurrentRating(newRecord)
+                RaiseLog("Setting new rating: " & currentRating?.ToString())
             End If
             ' Update last rating
-            If csats Is Nothing Then
+            If currentRating Is Nothing Then
                 RaiseLog("Setting default rating")
-                csats = New OnslaughtRating() With {
+                currentRating = New OnslaughtRating() With {
                     .RankName = _state.LastRating.RankName,
                     .RankId = newRecord.RankId,
                     .Points = newRecord.Points,
@@ -203,7 +203,7 @@ Public Class OnslaughtTracker
                     .DivisionId = _state.LastRating.DivisionId
                 }
             End If
-            _state.LastRating = csats
+            _state.LastRating = currentRating
 
             ' Establish baseline points
             If _state.PredefinedPoints = 0 Then
@@ -216,7 +216,7 @@ Public Class OnslaughtTracker
             ' A size of 0 or less gives an empty list.
             Dim recentHistory = _state.History.Skip(Math.Max(0, _state.History.Count - _state.Config.HistorySize)).ToList()
 
-            HtmlFileOutput(_state.Config.Template, csats, recentHistory, boost, _state.Config.Output)
+            HtmlFileOutput(_state.Config.Template, currentRating, recentHistory, boost, _state.Config.Output)
             RaiseStatus("Updated at " & DateTime.Now.ToShortTimeString())
         Catch ex As Exception
             RaiseError(String.Format(CultureInfo.InvariantCulture, "Failed to process replay {0}: {1}", newReplay, ex.Message))
