@@ -295,12 +295,12 @@ Public Class OnslaughtTracker
 
         ' Update the template values.
         templateText = templateText.Replace(":points:", rating.Points.ToString(CultureInfo.InvariantCulture))
-        Dim noDivisions As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {
+        Dim ranksWithDivisions As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {
             "Iron", "Bronze", "Silver", "Gold"
         }
         ' Ranks in this set get their division name, and all other ranks lose the whole
         ' "-:division:" token, hyphen included.
-        If noDivisions.Contains(rating.RankName) Then
+        If ranksWithDivisions.Contains(rating.RankName) Then
             templateText = templateText.Replace(":division:", rating.DivisionName.ToLowerInvariant())
         Else
             templateText = templateText.Replace("-:division:", String.Empty)
