@@ -12,7 +12,7 @@ Friend Class TrackerState
     Public ReadOnly Property TrackedReplays As HashSet(Of String)
     Public Property RetryReplay As String
     Public Property RetriesMade As Integer
-    Public Property ScriptStartTime As DateTime
+    Public Property TrackerStartTime As DateTime
     Public Property LastRating As OnslaughtRating
     Public Property Comp7Config As Comp7Config
     Public Property PredefinedPoints As Integer
@@ -28,7 +28,7 @@ Friend Class TrackerState
 
         ' Replays whose name timestamp is not after this moment are never picked. Names have
         ' minute resolution, so a battle saved in the start minute itself is ignored.
-        ScriptStartTime = DateTime.Now
+        TrackerStartTime = DateTime.Now
         LastRating = New OnslaughtRating() With {
             .RankName = cfg.StartRank,
             .RankId = 0,
@@ -258,7 +258,7 @@ Public Class OnslaughtTracker
                 ' again on every tick.
                 Try
                     Dim replayDatetime = ParseReplayDatetime(replay)
-                    If replayDatetime > _state.ScriptStartTime Then
+                    If replayDatetime > _state.TrackerStartTime Then
                         Return replay
                     End If
                 Catch ex As Exception
@@ -286,12 +286,12 @@ Public Class OnslaughtTracker
     ''' </summary>
     Private Sub HtmlFileOutput(templateFile As String, rating As OnslaughtRating, history As IEnumerable(Of OnslaughtHistoryItem), boost As Integer, output As String)
         Dim baseDir = AppContext.BaseDirectory
-        Dim cfgTemplate = If(Path.IsPathRooted(templateFile), templateFile, Path.Combine(baseDir, templateFile))
-        If Not File.Exists(cfgTemplate) Then
-            Throw New FileNotFoundException("Template file not found.", cfgTemplate)
+        Dim templatePath = If(Path.IsPathRooted(templateFile), templateFile, Path.Combine(baseDir, templateFile))
+        If Not File.Exists(templatePath) Then
+            Throw New FileNotFoundException("Template file not found.", templatePath)
         End If
 
-        Dim templateText = File.ReadAllText(cfgTemplate, Encoding.UTF8)
+        Dim templateText = File.ReadAllText(templatePath, Encoding.UTF8)
 
         ' Update the template values.
         templateText = templateText.Replace(":points:", rating.Points.ToString(CultureInfo.InvariantCulture))
