@@ -23,7 +23,7 @@ Public Class MainForm
     Private Sub MainForm_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         ' Load into controls
         txtWotPath.Text = My.Settings.WotInstallPath
-        numStartPoints.Value = CDec(My.Settings.StartPoints)
+        numStartPoints.Value = My.Settings.StartPoints
 
         ' Try apply last-known start rank
         Dim lastRank As String = My.Settings.StartRank
@@ -207,7 +207,7 @@ Public Class MainForm
         cfg.StartDivision = If(TryCast(cmbStartDivision.SelectedItem, String), String.Empty)
 
         ' Persist UI-derived values back to My.Settings immediately
-        My.Settings.WotInstallPath = cfg.WotInstallPath.ToString()
+        My.Settings.WotInstallPath = cfg.WotInstallPath
 
         Return cfg
     End Function

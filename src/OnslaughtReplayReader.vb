@@ -136,7 +136,6 @@ Public Class OnslaughtReplayReader
     Public Function IsOnslaughtGame() As Boolean
         Dim replayInfo As ReplayInfo = GetReplayData()
         ' Accessing data values from JSON
-        Dim gameplayID As JToken = replayInfo.EngineData("gameplayID")
         If replayInfo.EngineData("gameplayID") IsNot Nothing Then
             Return String.Equals(replayInfo.EngineData.Value(Of String)("gameplayID"), "comp7", StringComparison.OrdinalIgnoreCase)
         End If
@@ -173,8 +172,6 @@ Public Class OnslaughtReplayReader
     ''' </summary>
     Public Function ExtractBattleStats() As OnslaughtHistoryItem
         Dim replayInfo As ReplayInfo = GetReplayData()
-
-        Dim battleStats As New Dictionary(Of String, Object)()
 
         ' Extract values from replay info
         Dim vehicleId As String = ""
