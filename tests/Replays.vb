@@ -44,10 +44,11 @@ Friend Module Replays
     End Function
 
     ''' <summary>
-    ''' A replay of a battle that starts next minute, so a tracker started now picks it.
+    ''' A replay named two minutes ahead, so a tracker started within the next minute picks it, even
+    ''' across the turn of a minute.
     ''' </summary>
     Friend Function Write(folder As String, name As String, ParamArray blocks As JToken()) As String
-        Dim file = Path.Combine(folder, "replays", DateTime.Now.AddMinutes(1).ToString("yyyyMMdd_HHmm") & "_Onslaught_" & name & ".wotreplay")
+        Dim file = Path.Combine(folder, "replays", DateTime.Now.AddMinutes(2).ToString("yyyyMMdd_HHmm") & "_Onslaught_" & name & ".wotreplay")
         Using writer As New BinaryWriter(IO.File.Create(file))
             writer.Write(New Byte() {&H12, &H32, &H34, &H11})
             writer.Write(blocks.Length)
